@@ -28,8 +28,8 @@ Imports System.Runtime.InteropServices
     ''' </summary>
     Public Function PokeServer(ByVal portNumber As Integer) As Boolean
         PokeServer = False
+        Dim pokeClient As New TcpClient
         Try
-            Dim pokeClient As New TcpClient
             pokeClient.Connect(_server, portNumber)
             If pokeClient.Connected Then
                 pokeClient.GetStream().Close()
@@ -37,6 +37,7 @@ Imports System.Runtime.InteropServices
                 PokeServer = True
             End If
         Catch ex As Exception
+            pokeClient.Close()
             PokeServer = False
         End Try
     End Function
@@ -91,6 +92,8 @@ Imports System.Runtime.InteropServices
                 _stream.Write(bytes, 0, bytes.Length)
             End If
         Catch ex As SocketException
+            RaiseEvent ClientError(ex.ToString)
+        Catch ex As IOException
             RaiseEvent ClientError(ex.ToString)
         Finally
             _stream.Close()

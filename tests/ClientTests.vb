@@ -76,6 +76,19 @@ Public Class ClientTests
             client.SendBytesToServer(empty, port)
             Assert.Equal({"bytes is empty"}, errors)
             Assert.Empty(received.Result)
+
+            ' The receiving side resets the connection while a large array is being written.
+            errors.Clear()
+            Dim reset = Threading.Tasks.Task.Run(
+                Sub()
+                    Dim connection = listener.AcceptTcpClient()
+                    connection.LingerState = New LingerOption(True, 0)
+                    connection.Close()
+                End Sub)
+            Dim large(64 * 1024 * 1024) As Byte
+            client.SendBytesToServer(large, port)
+            reset.Wait()
+            Assert.NotEmpty(errors)
         Finally
             listener.Stop()
         End Try

@@ -38,13 +38,13 @@ Imports System.Runtime.InteropServices
         End If
         Try
             myXmlDoc.Load(_pathToConfigFile)
-            Dim nodes As System.Xml.XmlNode
+            Dim rootNode As System.Xml.XmlNode
             ' FirstChild is the root only because files written here carry no XML declaration. A
             ' leading declaration or comment would be picked instead.
-            nodes = myXmlDoc.FirstChild
+            rootNode = myXmlDoc.FirstChild
 
             Dim listeningPort As Integer
-            listeningPort = CInt(nodes.Item(returnAppNameFromEnum(apptype)).GetAttribute("listeningPort"))
+            listeningPort = CInt(rootNode.Item(returnAppNameFromEnum(apptype)).GetAttribute("listeningPort"))
             Return listeningPort
         Catch myException As System.Xml.XmlException
             RaiseEvent ConfigurationFileError(myException.ToString)
@@ -89,11 +89,11 @@ Imports System.Runtime.InteropServices
             End If
 
             myXmlDoc.Load(_pathToConfigFile)
-            Dim nodes As System.Xml.XmlNode
-            nodes = myXmlDoc.FirstChild
+            Dim rootNode As System.Xml.XmlNode
+            rootNode = myXmlDoc.FirstChild
 
             Dim myElement As System.Xml.XmlElement
-            myElement = nodes.Item(returnAppNameFromEnum(appType))
+            myElement = rootNode.Item(returnAppNameFromEnum(appType))
             If myElement IsNot Nothing Then
                 myElement.SetAttribute("listeningPort", listeningPort)
                 myXmlDoc.Save(_pathToConfigFile)
@@ -102,7 +102,7 @@ Imports System.Runtime.InteropServices
                 myElement.SetAttribute("listeningPort", listeningPort)
                 ' The new element is appended under the root, so other applications' entries are
                 ' kept.
-                nodes.AppendChild(myElement)
+                rootNode.AppendChild(myElement)
                 myXmlDoc.Save(_pathToConfigFile)
                 RaiseEvent ConfigurationFileError("myElement is nothing")
             End If

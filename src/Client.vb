@@ -52,10 +52,9 @@ Imports System.Runtime.InteropServices
         ' A new TcpClient is made on every call, so nothing from an earlier send is reused.
         _tcpClient = New TcpClient
         _stream = Nothing
-        ' This code ensures that all data in the stream is sent before the socket closes,
-        Dim lingeroption As New LingerOption(True, 1)
+        ' This code ensures that all data in the stream is sent before the socket closes:
         ' Close then waits up to one second for queued bytes to be delivered.
-        _tcpClient.LingerState = lingeroption
+        _tcpClient.LingerState = New LingerOption(True, 1)
         Try
             _tcpClient.Connect(_server, portNumber)
             _stream = _tcpClient.GetStream()

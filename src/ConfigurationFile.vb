@@ -43,9 +43,7 @@ Imports System.Runtime.InteropServices
             ' leading declaration or comment would be picked instead.
             rootNode = myXmlDoc.FirstChild
 
-            Dim listeningPort As Integer
-            listeningPort = CInt(rootNode.Item(returnAppNameFromEnum(apptype)).GetAttribute("listeningPort"))
-            Return listeningPort
+            Return CInt(rootNode.Item(returnAppNameFromEnum(apptype)).GetAttribute("listeningPort"))
         Catch myException As System.Xml.XmlException
             RaiseEvent ConfigurationFileError(myException.ToString)
         End Try
@@ -58,10 +56,8 @@ Imports System.Runtime.InteropServices
     ''' </summary>
     Sub SaveListeningPort(ByVal listeningPort As Integer, ByVal appType As ApplicationType)
         Dim myXmlDoc As New System.Xml.XmlDocument
-        Dim fileExist As Boolean
-        fileExist = IO.File.Exists(_pathToConfigFile)
         Try
-            If Not fileExist Then
+            If Not IO.File.Exists(_pathToConfigFile) Then
                 RaiseEvent ConfigurationFileError("config file does not exist")
                 Dim writerSettings As New System.Xml.XmlWriterSettings
                 writerSettings.Indent = True

@@ -16,7 +16,7 @@ Imports System.Runtime.InteropServices
     Private _tcpClient As New TcpClient
     Private _stream As NetworkStream
 
-    Readonly Property serverAddress() As String
+    ReadOnly Property serverAddress() As String
         Get
             Return _server
         End Get
